@@ -656,7 +656,9 @@ Public Class ScEditOcx
     End Property
 
     Public Sub Un_Color()
-        rtf1.Rtf = rtf1.Text
+        Dim plain As String = rtf1.Text
+        rtf1.Clear()
+        rtf1.Text = plain
     End Sub
 
     Public ReadOnly Property curLine() As Integer
