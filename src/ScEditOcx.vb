@@ -176,6 +176,7 @@ Public Class ScEditOcx
         objReader.Close()
         TextHasChanged = False
         FirstKey = False
+        HasAddNewKey = False
         p = -1
         d = -1
 
