@@ -385,13 +385,6 @@ Public Class ScEditOcx
 
         If rtf1.SelectionStart - lenPasted <= 0 Then
             aa = 0
-            startA = InStr(1, rtf1.Text, "<", CompareMethod.Text)
-            startB = InStr(1, rtf1.Text, ">", CompareMethod.Text)
-            If startA > 0 And startA <= startB Then
-                h = startA - aa
-            Else
-                h = startB - aa + 1
-            End If
         Else
             If rtf1.SelectionStart - lenPasted = 1 Then
                 aa = 1
@@ -405,16 +398,17 @@ Public Class ScEditOcx
                     aa = startA
                 End If
             End If
-            If aa < 1 Then aa = 1
-            startA = InStr(rtf1.SelectionStart + 1, rtf1.Text, "<", CompareMethod.Text)
-            startB = InStr(rtf1.SelectionStart + 1, rtf1.Text, ">", CompareMethod.Text)
-            If startA > 0 And startA <= startB Then
-                h = startA - aa
-            ElseIf startB <= 0 Then
-                h = rtf1.Text.Length - aa + 1
-            Else
-                h = startB - aa + 1
-            End If
+        End If
+        ' A paste at the start of the text also runs to the first tag boundary after the caret.
+        If aa < 1 Then aa = 1
+        startA = InStr(rtf1.SelectionStart + 1, rtf1.Text, "<", CompareMethod.Text)
+        startB = InStr(rtf1.SelectionStart + 1, rtf1.Text, ">", CompareMethod.Text)
+        If startA > 0 And startA <= startB Then
+            h = startA - aa
+        ElseIf startB <= 0 Then
+            h = rtf1.Text.Length - aa + 1
+        Else
+            h = startB - aa + 1
         End If
         If aa < 1 Then aa = 1
         rtf1.SelectionStart = aa - 1
