@@ -158,6 +158,7 @@ Module Tests
             Same(EXPIRED_MARKER, trial.GetValue("NetID"), "the marker after " & marked)
             Same("MessageBoxForm,htmldig", String.Join(",", closed), "the boxes for " & marked)
             Same(Nothing, editor.getRichTextBox, "the editor for " & marked)
+            Settle() ' lets the browser stand-in print before the summary
         Next
     End Sub
 
