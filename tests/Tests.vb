@@ -7,7 +7,7 @@
 Module Tests
     Declare Function XOpenDisplay Lib "libX11.so.6" (ByVal name As IntPtr) As IntPtr
     Declare Function XSetInputFocus Lib "libX11.so.6" (ByVal display As IntPtr, ByVal window As IntPtr, ByVal revertTo As Integer, ByVal time As IntPtr) As Integer
-    Declare Function XFlush Lib "libX11.so.6" (ByVal display As IntPtr) As Integer
+    Declare Function XSync Lib "libX11.so.6" (ByVal display As IntPtr, ByVal discard As Boolean) As Integer
     Declare Function XStringToKeysym Lib "libX11.so.6" (ByVal name As String) As IntPtr
     Declare Function XKeysymToKeycode Lib "libX11.so.6" (ByVal display As IntPtr, ByVal keysym As IntPtr) As Byte
     Declare Function XTestFakeKeyEvent Lib "libXtst.so.6" (ByVal display As IntPtr, ByVal keycode As Integer, ByVal press As Boolean, ByVal delay As IntPtr) As Integer
@@ -70,8 +70,8 @@ Module Tests
     End Sub
 
     Sub Settle()
-        XFlush(display)
-        For i As Integer = 1 To 10
+        XSync(display, False)
+        For i As Integer = 1 To 20
             Threading.Thread.Sleep(10)
             Application.DoEvents()
         Next
