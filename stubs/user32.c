@@ -10,7 +10,6 @@
 void *mono_image_loaded(const char *name);
 void *mono_class_from_name(void *image, const char *name_space, const char *name);
 void *mono_class_get_method_from_name(void *klass, const char *name, int param_count);
-void *mono_object_get_virtual_method(void *obj, void *method);
 void *mono_runtime_invoke(void *method, void *obj, void **params, void **exc);
 void *mono_object_unbox(void *obj);
 
@@ -42,8 +41,8 @@ int32_t SendMessageA(intptr_t hwnd, int32_t msg, int32_t wparam, int64_t lparam)
     if (control == NULL || exc != NULL)
         return 0;
     args[0] = &wparam;
-    result = mono_runtime_invoke(mono_object_get_virtual_method(control, mono_class_get_method_from_name(
-        mono_class_from_name(image, "System.Windows.Forms", "TextBoxBase"), "GetFirstCharIndexFromLine", 1)),
+    result = mono_runtime_invoke(mono_class_get_method_from_name(
+        mono_class_from_name(image, "System.Windows.Forms", "TextBoxBase"), "GetFirstCharIndexFromLine", 1),
         control, args, &exc);
     if (result == NULL || exc != NULL)
         return 0;
