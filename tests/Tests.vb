@@ -92,9 +92,12 @@ Module Tests
 
     ''' <summary>Presses the keys, named as X keysyms, in order and lets them go in reverse, one at a time.</summary>
     Sub Press(ByVal ParamArray keysyms() As String)
-        For i As Integer = 0 To 2 * keysyms.Length - 1
-            Dim name As String = keysyms(If(i < keysyms.Length, i, 2 * keysyms.Length - 1 - i))
-            XTestFakeKeyEvent(display, XKeysymToKeycode(display, XStringToKeysym(name)), i < keysyms.Length, IntPtr.Zero)
+        For Each name As String In keysyms
+            XTestFakeKeyEvent(display, XKeysymToKeycode(display, XStringToKeysym(name)), True, IntPtr.Zero)
+            Settle()
+        Next
+        For i As Integer = keysyms.Length - 1 To 0 Step -1
+            XTestFakeKeyEvent(display, XKeysymToKeycode(display, XStringToKeysym(keysyms(i))), False, IntPtr.Zero)
             Settle()
         Next
     End Sub
@@ -119,9 +122,9 @@ Module Tests
     ''' </summary>
     Function Colours(ByVal box As RichTextBox) As String
         Dim start As Integer = box.SelectionStart, length As Integer = box.SelectionLength
-        Dim letters As New System.Text.StringBuilder
-        For i As Integer = 0 To box.TextLength - 1
-            If box.Text.Chars(i) = vbLf Then Continue For
+        Dim text As String = box.Text, letters As New System.Text.StringBuilder
+        For i As Integer = 0 To text.Length - 1
+            If text.Chars(i) = vbLf Then Continue For
             box.Select(i, 1)
             letters.Append("?-tvc".Chars(1 + Array.IndexOf(PALETTE, box.SelectionColor.ToArgb())))
         Next
