@@ -410,7 +410,6 @@ Public Class ScEditOcx
         Else
             h = startB - aa + 1
         End If
-        If aa < 1 Then aa = 1
         rtf1.SelectionStart = aa - 1
         If h < 0 Then h = 0
         rtf1.SelectionLength = h
