@@ -702,8 +702,8 @@ Public Class ScEditOcx
     ''' <summary>
     ''' The first key after load, save or undo-to-baseline (TextHasChanged False) pushes a baseline
     ''' entry. Back, Delete and Enter push a snapshot before every press, so each is its own undo
-    ''' step. Any other key, including navigation keys, only sets HasAddNewKey, so a run of typing
-    ''' becomes one step that Undo or doPaste snapshots later.
+    ''' step. Every key, including navigation keys, then sets HasAddNewKey, so a run of typing
+    ''' becomes one step and Undo or doPaste snapshots the text after the last key.
     ''' </summary>
     Private Sub rtf1_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles rtf1.KeyDown
         If TextHasChanged = False Then
@@ -718,10 +718,7 @@ Public Class ScEditOcx
             AddData2Stack(rtf1.Text, rtf1.SelectionStart)
             LockWindowUpdate(0)
         End If
-        If e.KeyCode = Keys.Back Or e.KeyCode = Keys.Delete Then
-        Else
-            HasAddNewKey = True
-        End If
+        HasAddNewKey = True
     End Sub
 
 End Class

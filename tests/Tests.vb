@@ -274,6 +274,11 @@ Module Tests
         editor.OpenFile(FileWith("<i>c</i>"))
         editor.Undo()
         Same("<i>c</i> False", editor.theText & " " & editor.CanUndo, "Undo after typing and OpenFile")
+        editor.SelectionStart = 8
+        Press("BackSpace")
+        Press("BackSpace")
+        editor.Undo()
+        Same("<i>c</i", editor.theText, "one Undo after two BackSpaces")
     End Sub
 
     Sub CopyAndState()
