@@ -18,7 +18,7 @@ Public Class ScEditOcx
     Public Event DataStackIn()
     Dim rtfFontName As String = ""
     Dim rtfFontSize As Single = 18
-    Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As System.IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Long) As Integer
+    Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As System.IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As IntPtr) As Integer
     Private Const EM_LINEINDEX As Integer = &HBB
     Private JustTextChanged As Boolean = False
     Public TextHasChanged As Boolean = False

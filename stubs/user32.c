@@ -29,7 +29,7 @@ int32_t LockWindowUpdate(int32_t hwnd)
 
 /* EM_LINEINDEX: the index of the first character of line wParam, from
    Control.FromHandle(hwnd).GetFirstCharIndexFromLine(wParam); 0 for other messages. */
-int32_t SendMessageA(intptr_t hwnd, int32_t msg, int32_t wparam, int64_t lparam)
+int32_t SendMessageA(intptr_t hwnd, int32_t msg, int32_t wparam, intptr_t lparam)
 {
     void *image, *control, *result, *exc = NULL, *args[1];
     (void)lparam;
