@@ -192,7 +192,7 @@ Public Class ScEditOcx
         ' LockWindowUpdate(0) on each exit path, because one locked window blocks locking any
         ' other.
         LockWindowUpdate(rtf1.Handle.ToInt32)
-        rtf1.Rtf = colorhtml(rtf1.Text, rtfFontName, rtfFontSize)
+        rtf1.Rtf = colorhtml(rtf1.Text, theFontName, rtfFontSize)
         rtf1.Focus()
         LockWindowUpdate(0)
     End Sub
@@ -483,7 +483,7 @@ Public Class ScEditOcx
     Private Sub GetData2Stack()
         LockWindowUpdate(rtf1.Handle.ToInt32)
         rtf1.Text = o(p)(0)
-        rtf1.Rtf = colorhtml(rtf1.Text, rtfFontName, rtfFontSize)
+        rtf1.Rtf = colorhtml(rtf1.Text, theFontName, rtfFontSize)
         rtf1.Focus()
         rtf1.SelectionStart = o(p)(1)
         LockWindowUpdate(0)
@@ -565,7 +565,7 @@ Public Class ScEditOcx
         End Get
         Set(ByVal newSize As Single)
             rtfFontSize = newSize
-            rtf1.Font = New System.Drawing.Font(rtfFontName, rtfFontSize, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(134, Byte))
+            rtf1.Font = New System.Drawing.Font(theFontName, rtfFontSize, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(134, Byte))
             Color_All()
         End Set
     End Property
