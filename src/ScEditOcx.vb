@@ -146,11 +146,11 @@ Public Class ScEditOcx
         HasAddNewKey = FirstKey
         RaiseEvent DataStackIn()
     End Sub
-    Private Sub UserControl1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub ScEditOcx_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
     End Sub
 
-    Private Sub UserControl1_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
+    Private Sub ScEditOcx_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
         ' On the expired-trial path the constructor returns before InitializeComponent, leaving
         ' rtf1 Nothing; errors from these assignments are then ignored.
         On Error Resume Next
