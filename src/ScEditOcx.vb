@@ -118,31 +118,29 @@ Public Class ScEditOcx
         "http://www.vendor-net.example" & vbCrLf & "All Rights Reserved", vbInformation + vbOKOnly)
     End Sub
     ''' <summary>
-    ''' Undo stack: each element of o is a String(2) holding the text and the caret position as a
-    ''' string. p is the index of the current entry and d the highest entry Redo can reach; -1 means
-    ''' empty.
+    ''' Undo stack: each element of stack is a String(2) holding the text and the caret position
+    ''' as a string. stackIndex is the index of the current entry and stackTop the highest entry
+    ''' Redo can reach; -1 means empty.
     ''' </summary>
-    Dim o() As Object = New Object(-1) {}
-    Dim p As Long = -1, d As Long = -1, ol As Long
-    Dim c(2) As String
+    Dim stack() As Object = New Object(-1) {}
+    Dim stackIndex As Long = -1, stackTop As Long = -1
     Dim HasAddNewKey As Boolean = False
     Dim FirstKey As Boolean = False
 
     ''' <summary>
-    ''' Pushes a {text, caret} entry just above p and sets d = p, so any redo entries above the old
-    ''' p are dropped. From an empty stack (p = -1) the entry lands at index 0 and o is resized to
-    ''' two slots. HasAddNewKey takes FirstKey, so only the baseline push made on a first keystroke
-    ''' leaves pending typing marked.
+    ''' Pushes a {text, caret} entry just above stackIndex and sets stackTop = stackIndex, so any
+    ''' redo entries above the old stackIndex are dropped. From an empty stack (stackIndex = -1) the
+    ''' entry lands at index 0 and stack is resized to two slots. HasAddNewKey takes FirstKey, so
+    ''' only the baseline push made on a first keystroke leaves pending typing marked.
     ''' </summary>
     Private Sub AddData2Stack(ByVal InStr As String, ByVal InPos As Integer)
-        ol = p + 1
-        ReDim Preserve o(ol + 1)
-        c = New String(2) {}
-        c(0) = InStr
-        c(1) = InPos.ToString()
-        o(ol) = c
-        p = ol
-        d = p
+        stackIndex += 1
+        ReDim Preserve stack(stackIndex + 1)
+        Dim entry(2) As String
+        entry(0) = InStr
+        entry(1) = InPos.ToString()
+        stack(stackIndex) = entry
+        stackTop = stackIndex
         HasAddNewKey = FirstKey
         RaiseEvent DataStackIn()
     End Sub
@@ -166,7 +164,8 @@ Public Class ScEditOcx
     End Property
     ''' <summary>
     ''' Setting Text raises TextChanged, so TextHasChanged is cleared only after loading and
-    ''' colouring. p and d are reset, but o keeps its old entries until they are overwritten.
+    ''' colouring. stackIndex and stackTop are reset, but stack keeps its old entries until they are
+    ''' overwritten.
     ''' </summary>
     Public Sub OpenFile(ByRef strFileName As String)
         Dim objReader As System.IO.StreamReader
@@ -177,8 +176,8 @@ Public Class ScEditOcx
         TextHasChanged = False
         FirstKey = False
         HasAddNewKey = False
-        p = -1
-        d = -1
+        stackIndex = -1
+        stackTop = -1
 
     End Sub
     Public Sub SaveFile(ByRef strFileName As String)
@@ -467,13 +466,14 @@ Public Class ScEditOcx
     End Property
     Public ReadOnly Property CanUndo() As Boolean
         Get
-            ' p > 0 rather than p >= 0 because entry 0 is the baseline and has nothing below it.
-            Return HasAddNewKey Or p > 0
+            ' stackIndex > 0 rather than stackIndex >= 0 because entry 0 is the baseline and has
+            ' nothing below it.
+            Return HasAddNewKey Or stackIndex > 0
         End Get
     End Property
     Public ReadOnly Property CanRedo() As Boolean
         Get
-            Return p < d
+            Return stackIndex < stackTop
         End Get
     End Property
     ''' <summary>
@@ -482,27 +482,27 @@ Public Class ScEditOcx
     ''' </summary>
     Private Sub GetData2Stack()
         LockWindowUpdate(rtf1.Handle.ToInt32)
-        rtf1.Text = o(p)(0)
+        rtf1.Text = stack(stackIndex)(0)
         rtf1.Rtf = colorhtml(rtf1.Text, theFontName, rtfFontSize)
         rtf1.Focus()
-        rtf1.SelectionStart = o(p)(1)
+        rtf1.SelectionStart = stack(stackIndex)(1)
         LockWindowUpdate(0)
         RaiseEvent DataStackOut()
     End Sub
 
     ''' <summary>
     ''' When typing is pending, the current text is pushed first so Redo can return to it. Example:
-    ''' baseline at p = 0, type "abc", Undo pushes to p = d = 1, steps back to 0 and restores the
-    ''' baseline; CanRedo is then True because 0 &lt; 1.
+    ''' baseline at stackIndex = 0, type "abc", Undo pushes to stackIndex = stackTop = 1, steps back
+    ''' to 0 and restores the baseline; CanRedo is then True because 0 &lt; 1.
     ''' </summary>
     Public Sub Undo()
         If CanUndo Then
             If HasAddNewKey Then AddData2Stack(rtf1.Text, rtf1.SelectionStart)
-            p -= 1
+            stackIndex -= 1
             GetData2Stack()
             ' Entry 0 is the baseline, so reaching it counts as unchanged. FirstKey makes the next
             ' push set HasAddNewKey again.
-            If p <= 0 Then
+            If stackIndex <= 0 Then
                 TextHasChanged = False
                 FirstKey = True
             Else
@@ -512,7 +512,7 @@ Public Class ScEditOcx
     End Sub
     Public Sub Redo()
         If CanRedo Then
-            p += 1
+            stackIndex += 1
             GetData2Stack()
             FirstKey = False
         End If
