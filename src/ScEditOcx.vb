@@ -133,11 +133,11 @@ Public Class ScEditOcx
     ''' entry lands at index 0 and stack is resized to two slots. HasAddNewKey takes FirstKey, so
     ''' only the baseline push made on a first keystroke leaves pending typing marked.
     ''' </summary>
-    Private Sub AddData2Stack(ByVal InStr As String, ByVal InPos As Integer)
+    Private Sub AddData2Stack(ByVal InText As String, ByVal InPos As Integer)
         stackIndex += 1
         ReDim Preserve stack(stackIndex + 1)
         Dim entry(2) As String
-        entry(0) = InStr
+        entry(0) = InText
         entry(1) = InPos.ToString()
         stack(stackIndex) = entry
         stackTop = stackIndex
